@@ -1,7 +1,7 @@
 Imports Teigha.DatabaseServices
 Imports Teigha.Geometry
 
-Imports TORTERIO.TORTERIOAcadConn.AcadVersionSpecific
+Imports TORTERIO.CalsaTro.AcadVersionSpecific
 
 Imports Bricscad.ApplicationServices
 Imports Bricscad.EditorInput

@@ -190,7 +190,7 @@ Public Class DkmToolsLoad
               Try
                 ' The template is opened anew for every file, so each sheet starts from an
                 ' unmodified template.
-                doc = TORTERIOAcadConn.AcadVersionSpecific.openAcadDocument(TORTERIOAcConn.AcadDocCOLL, TemplateFileCRT, False)
+                doc = AcadVersionSpecific.openAcadDocument(TORTERIOAcConn.AcadDocCOLL, TemplateFileCRT, False)
                 docLocktemp = doc.LockDocument()
                 ta = doc.TransactionManager.StartTransaction()
 
@@ -243,14 +243,14 @@ Public Class DkmToolsLoad
                 If doc IsNot Nothing Then
                   ' The template document is closed after every file, whether the insert
                   ' succeeded or failed.
-                  TORTERIOAcadConn.AcadVersionSpecific.closeAcadDocument(Bricscad.ApplicationServices.Application.DocumentManager, doc, True, True)
+                  AcadVersionSpecific.closeAcadDocument(Bricscad.ApplicationServices.Application.DocumentManager, doc, True, True)
                   doc.Dispose()
                 End If
 
                 ' Zoom extents and regeneration of the current drawing run after each file, even
                 ' after an error.
-                CType(TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(acDoc, False), BricscadApp.IAcadDocument).Application.ZoomExtents()
-                CType(TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(acDoc, False), BricscadApp.IAcadDocument).Regen(BricscadApp.AcRegenType.acAllViewports)
+                CType(AcadVersionSpecific.getAcadDocCOM(acDoc, False), BricscadApp.IAcadDocument).Application.ZoomExtents()
+                CType(AcadVersionSpecific.getAcadDocCOM(acDoc, False), BricscadApp.IAcadDocument).Regen(BricscadApp.AcRegenType.acAllViewports)
               End Try
 
             End If
@@ -355,7 +355,7 @@ Public Class DkmToolsLoad
               Dim ta As Transaction = Nothing
 
               Try
-                doc = TORTERIOAcadConn.AcadVersionSpecific.openAcadDocument(TORTERIOAcConn.AcadDocCOLL, TemplateFileCRT, False)
+                doc = AcadVersionSpecific.openAcadDocument(TORTERIOAcConn.AcadDocCOLL, TemplateFileCRT, False)
                 docLocktemp = doc.LockDocument()
                 ta = doc.TransactionManager.StartTransaction()
 
@@ -417,7 +417,7 @@ Public Class DkmToolsLoad
                   docLocktemp = Nothing
                 End If
                 If doc IsNot Nothing Then
-                  TORTERIOAcadConn.AcadVersionSpecific.closeAcadDocument(Bricscad.ApplicationServices.Application.DocumentManager, doc, True, True)
+                  AcadVersionSpecific.closeAcadDocument(Bricscad.ApplicationServices.Application.DocumentManager, doc, True, True)
                   doc.Dispose()
                 End If
 
