@@ -349,7 +349,7 @@ Public Class DkmTools
             Dim TemplateFile As String = DkmToolsLoad.DkmToolsCommands.TemplateFile
 
             ' Nothing is imported unless a template is set and its file exists.
-            If TemplateFile IsNot Nothing AndAlso DkmToolsLoad.DkmToolsCommands.TemplateFile.Trim.Length > 0 AndAlso My.Computer.FileSystem.FileExists(TemplateFile) Then
+            If TemplateFile IsNot Nothing AndAlso TemplateFile.Trim.Length > 0 AndAlso My.Computer.FileSystem.FileExists(TemplateFile) Then
 
                 Dim DkmFilesToInsert() As String
 
