@@ -1,6 +1,6 @@
 Imports System.Reflection
 Imports Teigha.DatabaseServices
-Imports DocumentManager = Bricscad.ApplicationServices.Application
+Imports CadApplication = Bricscad.ApplicationServices.Application
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -30,7 +30,7 @@ Public Module Session
     Console.SetOut(Out)
     Clock = New Timer With {.Interval = 100, .Enabled = True}
     AddHandler Clock.Tick, AddressOf Tick
-    DocumentManager.DocumentManager.Open("", False)
+    CadApplication.DocumentManager.Open("", False)
     Try
       CType(AppDomain.CurrentDomain.GetData("body"), CrossAppDomainDelegate)()
     Catch ex As Exception
@@ -41,7 +41,7 @@ Public Module Session
     End Try
   End Sub
 
-  ''' <summary>Answers the next file dialogs with these names ("" or none left cancels); message boxes are closed and their titles kept.</summary>
+  ''' <summary>Answers the next file dialogs with these names (cancelled when none is left); message boxes are closed and their titles kept.</summary>
   Public Sub Answer(ByVal ParamArray names() As String)
     For Each n As String In names
       Answers.Enqueue(n)
@@ -54,12 +54,11 @@ Public Module Session
         Boxes.Add(f.Text)
         f.Close()
       ElseIf f.GetType.Name = "DialogForm" Then
-        Dim dialog As Object = Field(f, "owner")
-        Dim name As String = If(Answers.Count > 0, Answers.Dequeue, "")
-        If name = "" Then
+        If Answers.Count = 0 Then
           f.Close()
         Else
-          CType(Field(dialog, "fileNameComboBox"), ComboBox).Text = name
+          Dim dialog As Object = Field(f, "owner")
+          CType(Field(dialog, "fileNameComboBox"), ComboBox).Text = Answers.Dequeue
           CType(Field(dialog, "openSaveButton"), Button).PerformClick()
         End If
       End If
@@ -84,7 +83,7 @@ Public Module Session
 
   ''' <summary>The entity types in a drawing's model space that are not erased (the current drawing's by default).</summary>
   Public Function Drawing(Optional ByVal db As Database = Nothing) As String()
-    If db Is Nothing Then db = DocumentManager.DocumentManager.MdiActiveDocument.Database
+    If db Is Nothing Then db = CadApplication.DocumentManager.MdiActiveDocument.Database
     Return (From id As ObjectId In db.ModelSpace Where Not id.IsErased Select CType(New Transaction().GetObject(id, OpenMode.ForRead), Entity).DxfName).ToArray
   End Function
 
