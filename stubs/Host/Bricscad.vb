@@ -125,7 +125,6 @@ End Namespace
 Namespace BricscadApp
 
   Public Enum AcRegenType
-    acActiveViewport
     acAllViewports
   End Enum
 

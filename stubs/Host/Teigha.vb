@@ -13,7 +13,6 @@ Namespace Teigha.Runtime
   End Interface
 
   <Flags()> Public Enum CommandFlags
-    Modal = 0
     UsePickSet = 1
     Redraw = 2
     Session = 4
@@ -24,10 +23,8 @@ Namespace Teigha.Runtime
   <AttributeUsage(AttributeTargets.Method)> Public Class CommandMethodAttribute
     Inherits Attribute
     Public ReadOnly Property GlobalName As String
-    Public ReadOnly Property Flags As CommandFlags
     Public Sub New(ByVal globalName As String, ByVal flags As CommandFlags)
       Me.GlobalName = globalName
-      Me.Flags = flags
     End Sub
   End Class
 
@@ -58,7 +55,6 @@ Namespace Teigha.DatabaseServices
 
   Public Enum DuplicateRecordCloning
     Ignore
-    Replace
   End Enum
 
   Public Enum DwgVersion
