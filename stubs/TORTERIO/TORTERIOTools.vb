@@ -9,10 +9,9 @@ Namespace TORTERIO.TORTERIOTools
 
     Private Shared ReadOnly Messages As New List(Of String)
 
-    ''' <summary>Keeps a message under the next id (1, 2, ...); ShowNow also shows it at once.</summary>
+    ''' <summary>Keeps a message under the next id (1, 2, ...); the plug-in never asks to show it at once.</summary>
     Public Shared Sub MessageAdd(ByVal Text As String, ByVal Source As String, ByVal Ex As Exception, ByVal MsgType As MsgTypes, ByVal ShowNow As Boolean, ByVal Owner As Object)
       Messages.Add(Text & If(Ex Is Nothing, "", ": " & Ex.Message) & " [" & Source & "]")
-      If ShowNow Then MessagesShow(Messages.Count - 1, MsgType, Owner, False, False, False)
     End Sub
 
     Public Shared Function MessagesLastID(ByVal MsgType As MsgTypes) As Long
