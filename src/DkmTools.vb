@@ -289,8 +289,6 @@ Public Class DkmTools
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
 
-                AcadDoc.Database.DisableUndoRecording(False)
-
             Catch ex As Exception
                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unbekannter Fehler", "TORTERIO.HMap.HMapDKM.insertDkm", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                 Ok = False
@@ -298,6 +296,7 @@ Public Class DkmTools
                 If Not DkmFileIsReduced AndAlso My.Computer.FileSystem.FileExists(FileName) Then My.Computer.FileSystem.DeleteFile(FileName)
                 Application.SetSystemVariable("INSUNITS", Int32.Parse(lo_Insunits.ToString))
                 Application.SetSystemVariable("EXPERT", Int32.Parse(lo_Expert.ToString))
+                AcadDoc.Database.DisableUndoRecording(False)
             End Try
 
         End If

@@ -253,6 +253,11 @@ Public Class DkmToolsLoad
                 CType(AcadVersionSpecific.getAcadDocCOM(acDoc, False), BricscadApp.IAcadDocument).Regen(BricscadApp.AcRegenType.acAllViewports)
               End Try
 
+            ElseIf tmpTA IsNot Nothing Then
+              ' A skipped file ends its transaction here, so the next file does not nest a new
+              ' one over it.
+              tmpTA.Dispose()
+              tmpTA = Nothing
             End If
 
             ' The temp file is removed whether or not the import worked. A failed delete is only
@@ -351,7 +356,7 @@ Public Class DkmToolsLoad
 
               Dim doc As Document = Nothing
               Dim docLocktemp As DocumentLock = Nothing
-              Dim db As Database
+              Dim db As Database = Nothing
               Dim ta As Transaction = Nothing
 
               Try
@@ -419,6 +424,10 @@ Public Class DkmToolsLoad
                 If doc IsNot Nothing Then
                   AcadVersionSpecific.closeAcadDocument(Bricscad.ApplicationServices.Application.DocumentManager, doc, True, True)
                   doc.Dispose()
+                End If
+                If db IsNot Nothing Then
+                  db.Dispose()
+                  db = Nothing
                 End If
 
               End Try

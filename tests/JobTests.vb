@@ -46,14 +46,16 @@ Public Class JobTests
         End Sub)
   End Sub
 
-  <Fact> Public Sub DkmIN_Purged_CopiesTemplateAndSheet()
+  <Fact> Public Sub DkmIN_Purged_CopiesTemplateAndSheet_SkipsFileThatFailsToReduce()
     Run(Sub()
           Licensed()
-          Dxf("a.dxf", "LINE")
-          Answer("a.dxf")
+          IO.File.WriteAllText(IO.Path.Combine(Dir, "a.dxf"), "  0" & vbCrLf & "EOF" & vbCrLf)
+          Dxf("b.dxf", "LINE")
+          Answer("""a.dxf"" ""b.dxf""")
           DkmToolsCommands.TORTERIO_DkmIN_Purged()
           Assert.Equal({"POINT", "LINE"}, Drawing())
           Assert.Equal("", Application.DocumentManager.MdiActiveDocument.Name)
+          Assert.Equal(0, Application.DocumentManager.MdiActiveDocument.TransactionManager.NumberOfActiveTransactions)
           Assert.Empty(IO.Directory.GetFiles(Dir, "*.EntOnly.dxf"))
         End Sub)
   End Sub

@@ -1,7 +1,7 @@
 ' Stand-in for the CAD host's .NET database API (namespaces Teigha.*), not the real host.
 ' A plain stand-in that lets the plug-in run: a drawing is its model space, a list of entities
 ' read from and written as DXF text (an ENTITIES section), also under a .dwg name.
-' Transactions, locks, undo and the base point of Wblock do nothing here.
+' Transactions are only counted while open; locks, undo and the base point of Wblock do nothing here.
 
 Imports Teigha.Geometry
 
@@ -141,6 +141,7 @@ Namespace Teigha.DatabaseServices
 
   Public Class Transaction
     Implements IDisposable
+    Friend Manager As TransactionManager
     Public Function GetObject(ByVal id As ObjectId, ByVal mode As OpenMode) As DBObject
       If Not id.IsValid Then Throw New ArgumentException("invalid ObjectId")
       Return id.Obj
@@ -148,12 +149,16 @@ Namespace Teigha.DatabaseServices
     Public Sub Commit()
     End Sub
     Public Sub Dispose() Implements IDisposable.Dispose
+      If Manager IsNot Nothing Then Manager.NumberOfActiveTransactions -= 1
+      Manager = Nothing
     End Sub
   End Class
 
   Public Class TransactionManager
+    Public Property NumberOfActiveTransactions As Integer
     Public Function StartTransaction() As Transaction
-      Return New Transaction
+      NumberOfActiveTransactions += 1
+      Return New Transaction With {.Manager = Me}
     End Function
   End Class
 
