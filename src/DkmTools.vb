@@ -255,9 +255,9 @@ Public Class DkmTools
             ' EXPERT and INSUNITS are changed for this import only and are restored in Finally
             ' whatever the outcome.
             lo_Expert = CInt(Application.GetSystemVariable("EXPERT"))
-            Application.SetSystemVariable("EXPERT", Int32.Parse("5"))
+            Application.SetSystemVariable("EXPERT", 5)
             lo_Insunits = CInt(Application.GetSystemVariable("INSUNITS"))
-            Application.SetSystemVariable("INSUNITS", Int32.Parse("6"))
+            Application.SetSystemVariable("INSUNITS", 6)
 
             FileName = DkmFileName
             Try
@@ -294,8 +294,8 @@ Public Class DkmTools
                 Ok = False
             Finally
                 If Not DkmFileIsReduced AndAlso My.Computer.FileSystem.FileExists(FileName) Then My.Computer.FileSystem.DeleteFile(FileName)
-                Application.SetSystemVariable("INSUNITS", Int32.Parse(lo_Insunits.ToString))
-                Application.SetSystemVariable("EXPERT", Int32.Parse(lo_Expert.ToString))
+                Application.SetSystemVariable("INSUNITS", lo_Insunits)
+                Application.SetSystemVariable("EXPERT", lo_Expert)
                 AcadDoc.Database.DisableUndoRecording(False)
             End Try
 
@@ -370,7 +370,7 @@ Public Class DkmTools
                         AcadDocLock = AcadDoc.LockDocument()
 
                         LoExpert = CInt(Application.GetSystemVariable("EXPERT"))
-                        Application.SetSystemVariable("EXPERT", Int32.Parse("5"))
+                        Application.SetSystemVariable("EXPERT", 5)
 
                         I_DkmImportStatus = New F_DkmImportStatus
                         I_DkmImportStatus.Initialize(DkmFilesToInsert.GetLength(0))
@@ -439,7 +439,7 @@ Public Class DkmTools
                     Catch ex As Exception
                         TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unbekannter Fehler TORTERIO_DkmIn", "TORTERIO.CalsaTro.DkmToolsLoad.DkmToolsCommands.TORTERIO_DkmIN", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
                     Finally
-                        Application.SetSystemVariable("EXPERT", Int32.Parse(LoExpert.ToString))
+                        Application.SetSystemVariable("EXPERT", LoExpert)
 
                         If TrAct IsNot Nothing Then
                             TrAct.Dispose()
