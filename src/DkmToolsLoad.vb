@@ -233,7 +233,6 @@ Public Class DkmToolsLoad
                 End If
                 If tmpTA IsNot Nothing Then
                   tmpTA.Dispose()
-                  tmpTA.Dispose()
                   tmpTA = Nothing
                 End If
                 If docLocktemp IsNot Nothing Then
