@@ -201,9 +201,9 @@ Public Class DkmToolsLoad
                 Else
 
                   ' Only valid, non-erased model-space objects are collected for copying.
-                  Dim BREP As BlockTableRecord = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForRead)
+                  Dim ModelSpace As BlockTableRecord = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForRead)
                   Dim idCollection As ObjectIdCollection = New ObjectIdCollection()
-                  For Each objId As ObjectId In BREP
+                  For Each objId As ObjectId In ModelSpace
                     If objId.IsValid AndAlso Not objId.IsErased Then idCollection.Add(objId)
                   Next
                   ' The template's transaction and lock are ended before its objects are copied
@@ -379,9 +379,9 @@ Public Class DkmToolsLoad
                     ' document.
                     db = New Database(True, True)
 
-                    Dim BREP As BlockTableRecord = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForRead)
+                    Dim ModelSpace As BlockTableRecord = TORTERIOAcTools.getModelSpace(ta, doc.Database, OpenMode.ForRead)
                     Dim idCollection As ObjectIdCollection = New ObjectIdCollection()
-                    For Each objId As ObjectId In BREP
+                    For Each objId As ObjectId In ModelSpace
                       If objId.IsValid AndAlso Not objId.IsErased Then idCollection.Add(objId)
                     Next
                     ta.Commit()
