@@ -3,8 +3,8 @@ Imports Teigha.DatabaseServices
 Imports TORTERIO.CalsaTro
 Imports TORTERIO.CalsaTro.DkmToolsLoad
 
-''' <summary>One test a job, through the plug-in's own code as the host joins it.</summary>
-Public Class JobTests
+''' <summary>Each command and entry point of the plug-in, run as the host loads it.</summary>
+Public Class CommandTests
 
   ''' <summary>Licensed, with the template Vorlage.dwg (one POINT) set and Dir as the last import folder.</summary>
   Friend Shared Sub Licensed()

@@ -2,8 +2,8 @@ Imports TORTERIO.CalsaTro
 Imports TORTERIO.CalsaTro.DkmToolsLoad
 Imports TORTERIO.TORTERIOTools
 
-''' <summary>The rules and error paths that the jobs rest on.</summary>
-Public Class RuleTests
+''' <summary>Missing files, folders and templates, and the order in which the template is looked for.</summary>
+Public Class EdgeCaseTests
 
   <Fact> Public Sub ReduceToEntities_MissingFileOrNoEntities_GiveEmptyAndMessage()
     Run(Sub()
@@ -47,7 +47,7 @@ Public Class RuleTests
           Dxf("a.dxf", "LINE")
           DkmToolsCommands.TORTERIO_DkmIN()
           Assert.Contains("Keine Vorlage-DWG", Out.ToString)
-          JobTests.Licensed()
+          CommandTests.Licensed()
           DkmToolsCommands.TORTERIO_DkmIN()
           Assert.Contains("Keine DXF-Dateien angegeben", Out.ToString)
           Assert.Empty(Drawing())
